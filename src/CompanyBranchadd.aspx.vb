@@ -1238,7 +1238,7 @@ Partial Class CompanyBranchadd
                 Me.CompanyBranch.GoogleMap.SetDbValue(RsNew, Me.CompanyBranch.GoogleMap.CurrentValue, DBNull.Value, False)
 
                 ' Field Show
-                Me.CompanyBranch.Show.SetDbValue(RsNew, If((Me.CompanyBranch.Show.CurrentValue <> "") AndAlso (Not IsDBNull(Me.CompanyBranch.Show.CurrentValue)), True, False), DBNull.Value, False)
+                Me.CompanyBranch.Show.SetDbValue(RsNew, ew_ConvertToBool(Me.CompanyBranch.Show.CurrentValue), DBNull.Value, False)
 
                 ' Field Sort
                 Me.CompanyBranch.Sort.SetDbValue(RsNew, Me.CompanyBranch.Sort.CurrentValue, DBNull.Value, False)

@@ -149,13 +149,22 @@ Public Class cTable
         For Each kv As DictionaryEntry In rs
             body.AppendLine(kv.Key & ": " & Convert.ToString(kv.Value))
         Next
+        ' Mono's SmtpClient leaves the delivery settings of web.config unread, so they are set here
+        Dim settings As Net.Configuration.SmtpSection = System.Configuration.ConfigurationManager.GetSection("system.net/mailSettings/smtp")
+        Dim smtp As New Net.Mail.SmtpClient()
+        If settings IsNot Nothing AndAlso settings.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+            Dim folder As String = settings.SpecifiedPickupDirectory.PickupDirectoryLocation
+            If folder.StartsWith("~") Then folder = HttpContext.Current.Server.MapPath(folder)
+            IO.Directory.CreateDirectory(folder)
+            smtp.DeliveryMethod = settings.DeliveryMethod
+            smtp.PickupDirectoryLocation = folder
+        End If
         Using msg As New Net.Mail.MailMessage(sender, recipient, Language.Phrase("MailSubjectAdd") & " " & TableCaption, body.ToString())
-            Dim smtp As New Net.Mail.SmtpClient()
-            If smtp.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.SpecifiedPickupDirectory Then
-                If smtp.PickupDirectoryLocation.StartsWith("~") Then smtp.PickupDirectoryLocation = HttpContext.Current.Server.MapPath(smtp.PickupDirectoryLocation)
-                IO.Directory.CreateDirectory(smtp.PickupDirectoryLocation)
-            End If
-            smtp.Send(msg)
+            Try
+                smtp.Send(msg)
+            Catch ex As Net.Mail.SmtpException
+                ' The row is in; a notification that could not be sent does not undo it
+            End Try
         End Using
     End Sub
 
