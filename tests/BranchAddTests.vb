@@ -66,4 +66,14 @@ Public Class BranchAddTests
         Assert.Equal("Cairo Downtown", CStr(Site.Scalar("SELECT Name_Unused FROM CompanyBranch WHERE BranchID = 1")))
         Assert.Equal("CompanyBranchlist.aspx", Admin.Get("CompanyBranchadd.aspx?BranchID=424242").RedirectPage)
     End Sub
+
+    <Fact>
+    Public Sub ValidPostAfterAnUnknownCopyKeyAddsThePostedBranch()
+        Assert.Equal("CompanyBranchlist.aspx", Admin.Get("CompanyBranchadd.aspx?BranchID=999").RedirectPage)
+        Dim count As Long = CLng(Site.Scalar("SELECT COUNT(*) FROM CompanyBranch"))
+        Dim name As String = "Held " & Guid.NewGuid().ToString("N")
+        Assert.Equal("CompanyBranchlist.aspx", PostBranch("CompanyBranchadd.aspx", name, "7").RedirectPage)
+        Assert.Equal(count + 1, CLng(Site.Scalar("SELECT COUNT(*) FROM CompanyBranch")))
+        Assert.Equal("3|2|4|7", CStr(Site.Scalar("SELECT CompanyID || '|' || CountryID || '|' || CityID || '|' || Sort FROM CompanyBranch WHERE Name_Unused = @p0", name)))
+    End Sub
 End Class

@@ -161,9 +161,9 @@ Public Class cConnection
         Return rows
     End Function
 
-    ' The reader's current row, keyed by column name
+    ' The reader's current row, keyed by column name; Nothing when it has no row
     Public Function GetRow(ByVal dr As SqlDataReader) As OrderedDictionary
-        If dr Is Nothing OrElse dr.IsClosed Then Return Nothing
+        If dr Is Nothing OrElse dr.IsClosed OrElse Not dr.HasRows Then Return Nothing
         Dim od As New OrderedDictionary
         For i As Integer = 0 To dr.FieldCount - 1
             od(dr.GetName(i)) = dr(i)
