@@ -21,10 +21,10 @@ Public Class ClientDeleteTests
 
     <Fact>
     Public Sub ShowsTheChosenClientsWithTheirValues()
-        Dim a As String = NewClient("Hana Listed"), b As String = NewClient("Rami Listed")
+        Dim a As String = NewClient("Hana Listed"), b As String = NewClient("Rami <Listed> & Co")
         Dim r As Reply = Admin.Post("Clientdelete.aspx", "key_m", a, "key_m", b)
         Assert.Equal(200, r.Status)
-        For Each text As String In New String() {"Hana Listed", "Rami Listed", "<div>Nile Voyages</div>", "<div>Alexandria</div>", "<div>2</div>", "<a href=""mailto:c@example.com"">c@example.com</a>", "<div>02/05/2024 09:30:00</div>", "<div>Travel Agent</div>", "name=""key_m"" id=""key_m"" value=""" & a & """", "name=""key_m"" id=""key_m"" value=""" & b & """"}
+        For Each text As String In New String() {"Hana Listed", "<div>Rami &lt;Listed&gt; &amp; Co</div>", "<div>Nile Voyages</div>", "<div>Alexandria</div>", "<div>2</div>", "<a href=""mailto:c@example.com"">c@example.com</a>", "<div>02/05/2024 09:30:00</div>", "<div>Travel Agent</div>", "name=""key_m"" id=""key_m"" value=""" & a & """", "name=""key_m"" id=""key_m"" value=""" & b & """"}
             Assert.Contains(text, r.Body)
         Next
     End Sub

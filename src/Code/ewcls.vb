@@ -355,7 +355,7 @@ Public Class cField
     Public ReadOnly Property ListViewValue() As String
         Get
             If ew_Empty(ViewValue) Then Return "&nbsp;"
-            Return Convert.ToString(ViewValue)
+            Return ew_HtmlEncode(ViewValue)
         End Get
     End Property
 
